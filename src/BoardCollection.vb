@@ -11,6 +11,7 @@ Partial Public Class Mainframe
                 Return CType(Me.InnerList(slot), Board)
             End Get
             Set(ByVal Value As Board)
+                AddHandler Value.TextfileChanged, AddressOf OnTextfileChanged
                 Me.InnerList(slot) = Value
             End Set
         End Property

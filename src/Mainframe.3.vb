@@ -300,7 +300,7 @@ Partial Public Class Mainframe
     ''' </summary>
     Public Sub DownloadUserList()
         If UseEmp Then
-            EmpClient.UserList(2000)
+            Users.Download()
         Else
             Mfr2Compatibility.Users.Download()
         End If
@@ -309,7 +309,7 @@ Partial Public Class Mainframe
     Public Function ListDirectory(ByVal dirPath As String) As String()
         If UseEmp Then
             Dim result As New List(Of String)
-            For Each item As EmpFile In EmpClient.ListDirectory(dirPath, 2000)
+            For Each item As MainframeFile In EmpClient.ListDirectory(dirPath, 2000)
                 result.Add(item.Name)
             Next
             Return result.ToArray
@@ -328,7 +328,7 @@ Partial Public Class Mainframe
     Public Function ListRamConfigFiles() As String()
         If UseEmp Then
             Dim result As New List(Of String)
-            For Each item As EmpFile In EmpClient.ListDirectory("/tmp/user_ram/menu/Current", 2000)
+            For Each item As MainframeFile In EmpClient.ListDirectory("/tmp/user_ram/menu/Current", 2000)
                 result.Add(item.Name)
             Next
             Return result.ToArray
@@ -631,17 +631,13 @@ Partial Public Class Mainframe
         'es. 1.3.6.1.4.1.19222.1.2.5
         'restituisce 2.5
         Dim VarPartOid As String = Oid.Substring(Oid.IndexOf("19222.1") + 8)
-        ' Slot node 1 maps to the main board (-1). Other nodes index Slots by node minus 2, so
-        ' node 2 is slot 0.
+        ' The board node minus 2 is the board's location: node 1 is the main board (-1), node 2
+        ' slot 0, and nodes 13 and 14 the PSUs (11 and 12).
         Dim SlotNode As Integer = CType(VarPartOid.Split(".")(0), Double) - 2
         Dim VarOidNode As Integer = VarPartOid.Split(".")(1)
 
-        If SlotNode = -1 Then
-            ' Returns Nothing when no variable on the board has that OID part.
-            Return MainBoard.Variables.GetItemByOIDPart(VarOidNode)
-        Else
-            Return Slots(CType(SlotNode, Byte)).Variables.GetItemByOIDPart(VarOidNode)
-        End If
+        ' Returns Nothing when no variable on the board has that OID part.
+        Return GetBoard(CType(SlotNode, Board.BoardLocation)).Variables.GetItemByOIDPart(VarOidNode)
 
     End Function
 

@@ -37,7 +37,7 @@ Partial Public Class Mainframe
 
             ''' <summary>
             ''' Reads the primary session's port but writes every existing session. Sessions opened
-            ''' later do not get this port.
+            ''' later get it from OpenNewSession.
             ''' </summary>
             Public Property Port As UShort
                 Get
@@ -57,6 +57,7 @@ Partial Public Class Mainframe
             Public Function OpenNewSession(ByVal username As String, ByVal password As String) As FtpSession
                 Dim tmp As New FtpSession(_IpAddress)
                 tmp.Credentials = New NetworkCredential(username, password)
+                tmp.Port = Port
                 tmp.Connect()
                 InnerList.Add(tmp)
                 Return tmp

@@ -204,6 +204,7 @@ Partial Public Class Mainframe
 
             Public Function OpenNewSession(ByVal username As String, ByVal password As String) As TelnetSession
                 Dim tmp As New TelnetSession(_IpAddress)
+                tmp.Port = Port
                 tmp.Connect(username, password)
                 InnerList.Add(tmp)
                 Return tmp

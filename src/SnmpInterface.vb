@@ -78,7 +78,7 @@ Partial Public Class Mainframe
                     Do
                         mdlWait.Wait(100)
                         returnedValue = mgr.[Get](SnmpManager.Manager.SnmpVersion.Ver1, "public", oid, parentMainframe.IpAddress, _Port, False, 1000)
-                    Loop Until returnedValue.Value.Trim = value OrElse Now > verifyStart + verifyMaxTime
+                    Loop Until returnedValue.Value.Trim = value.Trim OrElse Now > verifyStart + verifyMaxTime
                     ' Both sides are trimmed here, so a value that differs only by surrounding
                     ' spaces passes.
                     If returnedValue.Value.Trim <> value.Trim Then

@@ -17,7 +17,7 @@ Partial Public Class Mainframe
         ''' </summary>
         Public Sub Download()
             InnerList.Clear()
-            For Each u As CommunicationProtocols.EMP.User In parent.EmpClient.UserList(2000)
+            For Each u As User In parent.EmpClient.UserList(2000)
                 Dim newUser As New User(u.Username, u.ReadOnlyUser)
                 AddHandler newUser.OnModify, AddressOf User_OnModify
                 InnerList.Add(newUser)
@@ -73,8 +73,12 @@ Partial Public Class Mainframe
             End Try
         End Sub
 
+        ''' <summary>
+        ''' The device finds the user by name; the list is downloaded again once it accepts.
+        ''' </summary>
         Private Sub User_OnModify(ByVal NewUsername As String, ByVal NewPassword As String, ByVal ReadOnlyUser As Boolean)
-
+            parent.EmpClient.UserModify(NewUsername, NewPassword, ReadOnlyUser, 2000)
+            Download()
         End Sub
 
     End Class
