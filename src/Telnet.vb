@@ -63,7 +63,7 @@ Namespace CommunicationProtocols
         End Property
 
         ''' <summary>
-        ''' The whole response, set when the call completes; "" until then and on an error.
+        ''' The text received so far while the call runs, and the whole response when it completes.
         ''' </summary>
         Public ReadOnly Property AsyncResponse As String
             Get
@@ -197,8 +197,15 @@ Namespace CommunicationProtocols
             worker.Start()
         End Sub
 
+        ''' <summary>
+        ''' While the call runs, AsyncResponse follows AsyncHotResponse, so a caller sees output as
+        ''' soon as it arrives.
+        ''' </summary>
         Private Sub ShowHot(ByVal text As String)
-            _Caller.BeginInvoke(New MethodInvoker(Sub() _AsyncHotResponse = text))
+            _Caller.BeginInvoke(New MethodInvoker(Sub()
+                                                      _AsyncHotResponse = text
+                                                      _AsyncResponse = text
+                                                  End Sub))
         End Sub
 
         Private Sub Send(ByVal client As TcpClient, ByVal line As String)

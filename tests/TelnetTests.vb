@@ -53,10 +53,10 @@ Public Class TelnetTests
     <Fact>
     Public Sub SystemCommandAnswersItsOutputAndTheCallbackGetsItWithoutThePrompt()
         Dim m As Mainframe = Unit.Connect(False)
-        Dim seen As String = Nothing
-        Dim result As String = m.SendSystemCommand("echo hi; echo there", 5000, Sub(response) seen = response)
+        Dim seen As New List(Of String)
+        Dim result As String = m.SendSystemCommand("echo hi; echo there", 5000, Sub(response) seen.Add(response))
         Assert.Equal("hi" & vbLf & "there" & vbLf & "# ", result)
-        Assert.Equal("hi" & vbLf & "there" & vbLf, seen)
+        Assert.Equal("hi" & vbLf & "there" & vbLf, seen.Last())
     End Sub
 
     <Fact>
