@@ -88,7 +88,7 @@ Public Class EmpTests
     <Fact>
     Public Sub UsersAreManagedOnTheUnit()
         Dim mf As Mainframe = Unit.Connect(True)
-        mf.Users.Download()
+        mf.DownloadUserList()
         Assert.False(mf.Users("root").ReadOnlyUser)
         Dim before As Integer = mf.Users.Count
         mf.Users.Add("op2", "pw2", False)
@@ -106,7 +106,7 @@ Public Class EmpTests
 
         mf.Users.Remove("op2")
         Assert.Null(mf.Users("op2"))
-        mf.DownloadUserList()
+        mf.Users.Download()
         Assert.Equal(before, mf.Users.Count)
         Assert.Null(mf.Users("op2"))
     End Sub
