@@ -5,8 +5,10 @@ Partial Public Class Mainframe
     ''' </summary>
     Public Class FirmwareRevision
         Private _Parts() As Integer
+        Private _Revision As String
 
         Public Sub New(ByVal revision As String)
+            _Revision = revision
             Dim items() As String = revision.Split(New Char() {"."c}, StringSplitOptions.RemoveEmptyEntries)
             ReDim _Parts(items.Length - 1)
             For a As Integer = 0 To items.Length - 1
@@ -46,8 +48,11 @@ Partial Public Class Mainframe
             Return 0
         End Function
 
+        ''' <summary>
+        ''' The revision as it was read, such as "2.03".
+        ''' </summary>
         Public Overrides Function ToString() As String
-            Return String.Join(".", _Parts)
+            Return _Revision
         End Function
     End Class
 End Class

@@ -66,12 +66,14 @@ Partial Public Class Mainframe
             For Each var As TextFileVariable In Variables
                 If var.Path.Length <> 0 Then
                     Dim submenuStr() As String = var.Path.Split("\")
+                    Dim submenuPath As String = ""
                     For a As Byte = 0 To submenuStr.Length - 1
-                        ' A header is written only the first time its name appears anywhere, at
-                        ' the depth of that first occurrence.
-                        If Not submenuNames.Contains(submenuStr(a)) Then
+                        ' A header is written the first time its path (the submenus up to and
+                        ' including it) appears.
+                        submenuPath &= submenuStr(a) & "\"
+                        If Not submenuNames.Contains(submenuPath) Then
                             lines.Add(StrDup(a + 1, ">") & submenuStr(a))
-                            submenuNames.Add(submenuStr(a))
+                            submenuNames.Add(submenuPath)
                         End If
                     Next
                 End If
@@ -339,7 +341,7 @@ Partial Public Class Mainframe
                         If strValue.Contains("C") Then v._IsC = True
                         If strValue.Contains("S") Then v._IsS = True
                         If strValue.Contains("F") Then v._IsF = True
-                        If line.Contains("#") Then v._IsForPowerLoop = True
+                        If line.Substring(ValuePos + 1).StartsWith("#") Then v._IsForPowerLoop = True
 
                         NamePos = line.LastIndexOf("[") + 1
                         ValuePos = line.LastIndexOf("]")

@@ -41,6 +41,14 @@ Public Class FrameTests
         Assert.Equal(Describe(fromPath), Describe(again))
         again.LoadFromFile(Menu("ekmfr.txt"))
         Assert.Equal("MFR/2 Main Board", again.BoardName)
+
+        ' Two submenus of one name under different parents; "#" in a text value, and as the mark.
+        Dim lines() As String = {"B", ">Video", ">>Settings", ">>>Rate=""5(RW)", ">Audio", ">>Settings", ">>>Rate=""6(RW)", _
+                                 ">Label=""Cam #2(RW)", ">Loop=""x(RW)#", "end"}
+        Dim paths As New Mainframe.TextFile(lines)
+        Assert.Equal(lines, paths.GetLines())
+        Assert.Equal("Audio\Settings\Rate", paths.Variables(1).CompletePath)
+        Assert.Equal({False, True}, {paths.Variables("Label").IsForPowerLoop, paths.Variables("Loop").IsForPowerLoop})
     End Sub
 
     <Fact>
@@ -95,6 +103,7 @@ Public Class FrameTests
     <Theory>
     <InlineData("MFR/1 Main", "1.150", True, "", False)>
     <InlineData("MFR/2 Main", "V1.149b", False, "1.149", False)>
+    <InlineData("MFR/2 Main", "V2.03b", False, "2.03", True)>
     <InlineData("MFR/2 Main", "1.150", False, "1.150", True)>
     <InlineData("MFR/2 CTR", "1.2", False, "1.2", True)>
     Public Sub FirmwareOfTheMainBoard(ByVal name As String, ByVal swRev As String, ByVal mfr1 As Boolean, ByVal revision As String, ByVal alarmList As Boolean)
