@@ -33,12 +33,25 @@ Namespace CommunicationProtocols.FtpClient
         Public Property Port As Integer = 21
         Public Property Credentials As NetworkCredential
         Public Property DataConnectionType As FtpDataConnectionType
-        Public Property StayConnected As Boolean = True
+        Private _StayConnected As Boolean = True
 
         Private ReadOnly _Client As New FluentFTP.FtpClient
         Private _ProgressPercentage As Integer
         Private _AsyncException As Exception
         Private _StreamAsync As Byte()
+
+        ''' <summary>
+        ''' Set to False on a connected client, it closes the session at once.
+        ''' </summary>
+        Public Property StayConnected As Boolean
+            Get
+                Return _StayConnected
+            End Get
+            Set(value As Boolean)
+                _StayConnected = value
+                If Not value AndAlso IsConnected Then Disconnect()
+            End Set
+        End Property
 
         Public ReadOnly Property IsConnected As Boolean
             Get
@@ -74,13 +87,22 @@ Namespace CommunicationProtocols.FtpClient
         End Property
 
         ''' <summary>
-        ''' Opens the control connection with the current Host, Port and Credentials.
+        ''' Opens the control connection with the current Host, Port and Credentials. A failed
+        ''' connect leaves the client not connected, so the next call connects anew.
         ''' </summary>
         Public Sub Connect()
             _Client.Host = Host
             _Client.Port = Port
             _Client.Credentials = Credentials
-            _Client.Connect()
+            Try
+                _Client.Connect()
+            Catch
+                ' Closed without QUIT, which a unit that refused the session may leave unanswered.
+                _Client.Config.DisconnectWithQuit = False
+                If _Client.IsConnected Then _Client.Disconnect()
+                _Client.Config.DisconnectWithQuit = True
+                Throw
+            End Try
         End Sub
 
         Public Sub Disconnect()

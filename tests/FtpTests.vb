@@ -27,7 +27,7 @@ Public Class FtpTests
     End Sub
 
     <Fact>
-    Public Sub J15_FtpSessions()
+    Public Sub SessionsOpenOnThePortAndRetryAfterAFailedLogin()
         Dim ftp As Mainframe.Compatibility.FtpSessionCollection = Connect().Mfr2Compatibility.FTP
         Assert.Equal(Unit.FtpPort, CInt(ftp.Port))
         Assert.ThrowsAny(Of Exception)(Function() ftp.OpenNewSession("root", "wrong"))
@@ -62,11 +62,36 @@ Public Class FtpTests
         Assert.False(ftp.PrimarySession.IsConnected)
         Assert.Contains("root:", Encoding.ASCII.GetString(ftp.PrimarySession.DownloadStream("/etc/passwd")))
         Assert.True(ftp.PrimarySession.IsConnected)
+
+        ' A failed login leaves the session not connected, so the next call logs in anew.
+        ftp.PrimarySession.Disconnect()
+        ftp.PrimarySession.Credentials = New Net.NetworkCredential("root", "wrong")
+        Assert.ThrowsAny(Of Exception)(Function() ftp.PrimarySession.GetNameList("/etc"))
+        ftp.PrimarySession.Credentials = New Net.NetworkCredential("root", "FTP_PASSWORD_PLACEHOLDER")
+        Assert.Equal({"passwd"}, ftp.PrimarySession.GetNameList("/etc"))
         File.Delete(local)
+
+        ' A busy unit answers 421 and closes: the retry connects anew instead of waiting out a read.
+        Dim busy As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        busy.Start()
+        Dim refuse As New Threading.Thread(Sub()
+                                               For a As Integer = 1 To 2
+                                                   Using c As Net.Sockets.TcpClient = busy.AcceptTcpClient()
+                                                       c.GetStream().Write(Encoding.ASCII.GetBytes("421 busy" & vbCrLf), 0, 10)
+                                                   End Using
+                                               Next
+                                           End Sub)
+        refuse.Start()
+        ftp.Port = CUShort(CType(busy.LocalEndpoint, Net.IPEndPoint).Port)
+        ftp.PrimarySession.Disconnect()
+        Dim clock As Stopwatch = Stopwatch.StartNew()
+        Assert.Contains("421", Assert.ThrowsAny(Of Exception)(Function() ftp.PrimarySession.GetNameList("/etc")).Message)
+        Assert.True(refuse.Join(5000) AndAlso clock.ElapsedMilliseconds < 5000)
+        busy.Stop()
     End Sub
 
     <Fact>
-    Public Sub J9_RemoteFiles()
+    Public Sub FilesTravelBothWaysWithProgress()
         Dim m As Mainframe = Connect()
         Assert.Equal({"ekmfr.txt", "hp_psu.txt", "slot0.txt"}, m.ListRamConfigFiles().OrderBy(Function(n) n))
         Assert.Equal({"passwd"}, m.ListDirectory("/etc"))
@@ -102,7 +127,7 @@ Public Class FtpTests
     End Sub
 
     <Fact>
-    Public Sub J2_DownloadTextFile()
+    Public Sub DownloadTextFileRaisesTextfileChangedOnAChange()
         Dim m As Mainframe = Connect()
         m.MainBoard.DownloadTextFile()
         Assert.Equal("MFR/2 Main Board", m.MainBoard.BoardName)
@@ -125,7 +150,7 @@ Public Class FtpTests
     End Sub
 
     <Fact>
-    Public Sub J6_Alarms()
+    Public Sub AlarmListMarksBoards()
         Dim m As Mainframe = Connect()
         m.DownloadAlarmList()
         Assert.Equal(4, m.AlarmList.Count)
@@ -139,7 +164,7 @@ Public Class FtpTests
     End Sub
 
     <Fact>
-    Public Sub J8_PasswdUsers()
+    Public Sub PasswdUsersAreDownloadedAndUploaded()
         Dim m As Mainframe = Connect()
         m.MainBoard.DownloadTextFile()
         Dim users As Mainframe.Compatibility.UserCollection = m.Mfr2Compatibility.Users
@@ -168,6 +193,7 @@ Public Class FtpTests
         m.MainBoard.DownloadTextFile()
         Dim session As Mainframe.Compatibility.FtpSession = m.Mfr2Compatibility.FTP.PrimarySession
         Assert.False(session.StayConnected)
+        Assert.False(session.IsConnected)
         m.Mfr2Compatibility.Users.Download()
         Assert.False(session.IsConnected)
         Assert.Equal("old", m.Mfr2Compatibility.Users(0).Username)
