@@ -6,9 +6,10 @@ Imports System.Text
 
 Namespace CommunicationProtocols.EMP
     ''' <summary>
-    ''' EMP client: one TCP connection per call to Host:Port within the call's timeout in ms. The
-    ''' request is one line "COMMAND TAB password TAB privphrase TAB args TAB n" and n raw bytes; the
-    ''' reply is "OK TAB fields TAB n" and n raw bytes, or "ERR TAB message", which is thrown.
+    ''' EMP client: one TCP connection per call to Host:Port; the call's timeout in ms bounds each
+    ''' wait for the unit (the connection, each read). The request is one line "COMMAND TAB password
+    ''' TAB privphrase TAB args TAB n" and n raw bytes; the reply is "OK TAB fields TAB n" and n raw
+    ''' bytes, or "ERR TAB message", which is thrown.
     ''' Lists (users, directory entries) travel as LF-ended lines of TAB-separated fields in the bytes.
     ''' </summary>
     Public Class EmpClient
@@ -217,7 +218,6 @@ Namespace CommunicationProtocols.EMP
         Private Function Request(ByVal command As String, ByVal args() As String, ByVal data As Byte(), ByVal timeout As Integer, _
                                  ByRef fields() As String, Optional ByVal progress As Action(Of Integer) = Nothing) As Byte()
             If data Is Nothing Then data = New Byte() {}
-            Dim clock As Stopwatch = Stopwatch.StartNew()
             Using client As New TcpClient()
                 Dim connecting As IAsyncResult = client.BeginConnect(Host, Port, Nothing, Nothing)
                 If Not connecting.AsyncWaitHandle.WaitOne(timeout) Then Throw TimeoutError(command, timeout)
@@ -236,7 +236,7 @@ Namespace CommunicationProtocols.EMP
                 Dim reply As New List(Of Byte)
                 Dim buffer(8191) As Byte
                 Do
-                    ReadSome(stream, buffer, 1, timeout, clock, command)
+                    ReadSome(stream, buffer, 1, timeout, command)
                     If buffer(0) = 10 Then Exit Do
                     reply.Add(buffer(0))
                 Loop
@@ -247,7 +247,7 @@ Namespace CommunicationProtocols.EMP
                 Dim result(CInt(parts(parts.Length - 1)) - 1) As Byte
                 Dim received As Integer = 0
                 Do While received < result.Length
-                    Dim count As Integer = ReadSome(stream, buffer, Math.Min(buffer.Length, result.Length - received), timeout, clock, command)
+                    Dim count As Integer = ReadSome(stream, buffer, Math.Min(buffer.Length, result.Length - received), timeout, command)
                     Array.Copy(buffer, 0, result, received, count)
                     received += count
                     If progress IsNot Nothing Then progress(CInt(received * 100L \ result.Length))
@@ -257,13 +257,12 @@ Namespace CommunicationProtocols.EMP
         End Function
 
         ''' <summary>
-        ''' Reads up to count bytes within what is left of the call's timeout.
+        ''' Reads up to count bytes, waiting at most timeout ms for the unit.
         ''' </summary>
         Private Function ReadSome(ByVal stream As NetworkStream, ByVal buffer As Byte(), ByVal count As Integer, ByVal timeout As Integer, _
-                                  ByVal clock As Stopwatch, ByVal command As String) As Integer
-            Dim left As Long = timeout - clock.ElapsedMilliseconds
-            If left <= 0 Then Throw TimeoutError(command, timeout)
-            stream.ReadTimeout = CInt(left)
+                                  ByVal command As String) As Integer
+            Dim clock As Stopwatch = Stopwatch.StartNew()
+            stream.ReadTimeout = timeout
             Dim read As Integer
             Try
                 read = stream.Read(buffer, 0, count)

@@ -157,6 +157,12 @@ Public Class EmpTests
         Assert.True(progress.Count > 1 AndAlso progress.Last() = 100)
         Assert.Equal(progress.OrderBy(Function(p) p), progress)
         Assert.All(threads, Sub(id) Assert.Equal(Threading.Thread.CurrentThread.ManagedThreadId, id))
+        ' The call's 2000 ms bound each wait for the unit, not the whole transfer.
+        Dim waited As Boolean = False
+        Assert.Equal(data, mf.DownloadFile("/tmp/user_ram/blob.bin", Sub(p As Integer)
+                                                                          If Not waited Then Threading.Thread.Sleep(2100)
+                                                                          waited = True
+                                                                      End Sub, Nothing))
 
         File.WriteAllText(local, "uploaded")
         mf.UploadFile(local, "/tmp/user_ram/up.txt")
@@ -193,6 +199,10 @@ Public Class EmpTests
     Public Sub SystemCommandReturnsItsOutput()
         Dim mf As Mainframe = Unit.Connect(True)
         Assert.Equal("error_list.txt" & vbLf, mf.SendSystemCommand("ls tmp/user_ram/data"))
+        ' A command past its timeout is an error; the unit still answers the next call.
+        Assert.Contains("within 300 ms", Assert.Throws(Of Exception)(Function() mf.SendSystemCommand("sleep 1; echo late", 300)).Message)
+        Threading.Thread.Sleep(1500)
+        Assert.Equal("next" & vbLf, mf.SendSystemCommand("echo next"))
     End Sub
 
     <Fact>

@@ -49,8 +49,12 @@ Public Module EmpService
                 data = New Byte() {}
             End Try
             Dim head As Byte() = Encoding.UTF8.GetBytes(answer & ControlChars.Lf)
-            stream.Write(head, 0, head.Length)
-            stream.Write(data, 0, data.Length)
+            ' A client that has given up ends this connection only.
+            Try
+                stream.Write(head, 0, head.Length)
+                stream.Write(data, 0, data.Length)
+            Catch ex As IOException
+            End Try
         End Using
     End Sub
 
