@@ -157,7 +157,7 @@ Public Class EmpTests
         Assert.True(progress.Count > 1 AndAlso progress.Last() = 100)
         Assert.Equal(progress.OrderBy(Function(p) p), progress)
         Assert.All(threads, Sub(id) Assert.Equal(Threading.Thread.CurrentThread.ManagedThreadId, id))
-        ' The call's 2000 ms bound each wait for the unit, not the whole transfer.
+        ' The call's 2000 ms bounds each wait for the unit, not the whole transfer.
         Dim waited As Boolean = False
         Assert.Equal(data, mf.DownloadFile("/tmp/user_ram/blob.bin", Sub(p As Integer)
                                                                           If Not waited Then Threading.Thread.Sleep(2100)
