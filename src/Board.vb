@@ -163,11 +163,11 @@ Partial Public Class Mainframe
         End Sub
 
         ''' <summary>
-        ''' Matches any substring of the path, so "Out" also matches "Output\Level".
+        ''' Matches whole submenus of the path, so "Output" matches "Output\Level" and "Out" does not.
         ''' </summary>
         Public Function ContainsSubmenu(ByVal SubmenuName As String) As Boolean
             For Each v As MenuVariable In _Variables
-                If v.Path.Contains(SubmenuName) Then
+                If ("\" & v.Path & "\").Contains("\" & SubmenuName & "\") Then
                     Return True
                 End If
             Next
@@ -257,7 +257,7 @@ Partial Public Class Mainframe
 
             'slot1 board (if exists) could block the ftp session for a lot of time)
             'in order to prevent this it's closed the ftp session for slot1
-            If Not _ParentMainframe.UseEmp AndAlso _SlotOidNode = 1 AndAlso _BoardName.Contains("MFR/1") Then
+            If Not _ParentMainframe.UseEmp AndAlso _SlotOidNode = 1 AndAlso _BoardName IsNot Nothing AndAlso _BoardName.Contains("MFR/1") Then
                 _ParentMainframe.Mfr2Compatibility.FTP.PrimarySession.StayConnected = False
             End If
         End Sub

@@ -54,12 +54,12 @@ Partial Public Class Mainframe
         End Property
 
         ''' <summary>
-        ''' Writes the board name, each submenu header before its first variable, the variables, and
-        ''' finally "end".
+        ''' Writes the board name, each submenu header where the path changes from the previous
+        ''' variable's, the variables, and finally "end".
         ''' </summary>
         Public Function GetLines() As String()
             Dim lines As New List(Of String)
-            Dim submenuNames As New List(Of String)
+            Dim previousPath As String = ""
 
             lines.Add(_BoardName)
 
@@ -68,15 +68,15 @@ Partial Public Class Mainframe
                     Dim submenuStr() As String = var.Path.Split("\")
                     Dim submenuPath As String = ""
                     For a As Byte = 0 To submenuStr.Length - 1
-                        ' A header is written the first time its path (the submenus up to and
-                        ' including it) appears.
+                        ' A header is written when its path (the submenus up to and including
+                        ' it) is not part of the previous variable's path.
                         submenuPath &= submenuStr(a) & "\"
-                        If Not submenuNames.Contains(submenuPath) Then
+                        If Not (previousPath & "\").StartsWith(submenuPath) Then
                             lines.Add(StrDup(a + 1, ">") & submenuStr(a))
-                            submenuNames.Add(submenuPath)
                         End If
                     Next
                 End If
+                previousPath = var.Path
 
                 ' A variable in "A\B" gets three ">" characters; a root variable gets one.
                 Dim Level As Byte = var.Path.Split("\").Length + 1
@@ -207,7 +207,7 @@ Partial Public Class Mainframe
 
         Public Function ContainsSubmenu(ByVal SubmenuName As String) As Boolean
             For Each v As TextFileVariable In _Variables
-                If v.Path.Contains(SubmenuName) Then
+                If ("\" & v.Path & "\").Contains("\" & SubmenuName & "\") Then
                     Return True
                 End If
             Next
@@ -253,9 +253,9 @@ Partial Public Class Mainframe
                     Else
                         Dim variableLevel As Integer = Path.Split("\").Length
                         ' Trims the path to the variable's depth. With path "A\B\C", the line
-                        ' ">>X=..." has its last ">" at 1, so the difference is 2 and the path
-                        ' becomes "A".
-                        Dim difference As Integer = variableLevel - line.LastIndexOf(">")
+                        ' ">>X=..." has its last ">" before "=" at 1, so the difference is 2 and the
+                        ' path becomes "A".
+                        Dim difference As Integer = variableLevel - line.Split("=")(0).LastIndexOf(">")
                         Dim strValue As String
                         If difference > 0 Then
                             Dim pathArray() As String = Path.Split("\")
@@ -265,15 +265,15 @@ Partial Public Class Mainframe
                             Next
                         End If
 
-                        ' Exactly one ">" in the line means a root variable.
-                        If line.Split(">").Length = 2 Then Path = ""
+                        ' Exactly one ">" before "=" means a root variable.
+                        If line.Split("=")(0).Split(">").Length = 2 Then Path = ""
                         Dim v As New TextFileVariable
 
                         NamePos = line.IndexOf("=") + 1
                         ValuePos = line.IndexOf("$")
                         ' Without "$", the marker after "=" selects NetAddress ("@" or "^") or
-                        ' Text (a double quote). The value runs up to "(". Any other marker leaves
-                        ' the default type 0, NetAddress.
+                        ' Text (a double quote). The value runs up to the last "(". Any other marker
+                        ' leaves the default type 0, NetAddress.
                         If ValuePos < 0 Then
                             If line.Substring(NamePos, 1) = "@" OrElse line.Substring(NamePos, 1) = "^" Then
                                 v._Type = Mainframe.Board.VariableType.NetAddress
@@ -281,7 +281,7 @@ Partial Public Class Mainframe
                                 v._Type = Mainframe.Board.VariableType.Text
                             End If
                             NamePos += 1
-                            ValuePos = line.IndexOf("(")
+                            ValuePos = line.LastIndexOf("(")
                             v._CurrentValue = line.Substring(NamePos, ValuePos - NamePos)
 
                         Else
@@ -345,9 +345,9 @@ Partial Public Class Mainframe
 
                         NamePos = line.LastIndexOf("[") + 1
                         ValuePos = line.LastIndexOf("]")
-                        ' "[n]" is optional. Without it, _OIDPart stays -1 and GetOidPart falls
-                        ' back to index plus 3.
-                        If ValuePos > NamePos Then v._OIDPart = CType(line.Substring(NamePos, ValuePos - NamePos), Integer)
+                        ' "[n]" is optional and follows the flags. Without it, _OIDPart stays -1 and
+                        ' GetOidPart falls back to index plus 3.
+                        If ValuePos > NamePos AndAlso NamePos > line.LastIndexOf(")") Then v._OIDPart = CType(line.Substring(NamePos, ValuePos - NamePos), Integer)
 
                         ValuePos = line.IndexOf("=")
                         ' The name is the text between the last ">" before "=" and the "=".

@@ -61,12 +61,12 @@ Partial Public Class Mainframe
         End Sub
 
         ''' <summary>
-        ''' The device deletion happens before the local entry is detached and removed.
+        ''' The device deletion happens before the local entry, if any, is detached and removed.
         ''' </summary>
         Public Overloads Sub Remove(ByVal Username As String)
             Try
                 parent.EmpClient.UserDelete(Username, 2000)
-                RemoveHandler User(Username).OnModify, AddressOf User_OnModify
+                If User(Username) IsNot Nothing Then RemoveHandler User(Username).OnModify, AddressOf User_OnModify
                 InnerList.Remove(User(Username))
             Catch ex As Exception
                 Throw

@@ -106,6 +106,9 @@ Public Class EmpTests
 
         mf.Users.Remove("op2")
         Assert.Null(mf.Users("op2"))
+        ' A user on the unit that a list never downloaded does not hold is removed all the same.
+        mf.Users.Add("op3", "pw3", False)
+        Unit.Connect(True).Users.Remove("op3")
         mf.Users.Download()
         Assert.Equal(before, mf.Users.Count)
         Assert.Null(mf.Users("op2"))
