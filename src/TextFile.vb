@@ -271,10 +271,11 @@ Partial Public Class Mainframe
 
                         NamePos = line.IndexOf("=") + 1
                         ValuePos = line.IndexOf("$")
-                        ' Without "$", the marker after "=" selects NetAddress ("@" or "^") or
-                        ' Text (a double quote). The value runs up to the last "(". Any other marker
-                        ' leaves the default type 0, NetAddress.
-                        If ValuePos < 0 Then
+                        ' Without "$", or with a double quote after "=", the marker after "="
+                        ' selects NetAddress ("@" or "^") or Text (a double quote). The value runs
+                        ' up to the last "(". Any other marker leaves the default type 0,
+                        ' NetAddress.
+                        If ValuePos < 0 OrElse line.Substring(NamePos, 1) = """" Then
                             If line.Substring(NamePos, 1) = "@" OrElse line.Substring(NamePos, 1) = "^" Then
                                 v._Type = Mainframe.Board.VariableType.NetAddress
                             ElseIf line.Substring(NamePos, 1) = """" Then

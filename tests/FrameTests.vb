@@ -42,14 +42,14 @@ Public Class FrameTests
         again.LoadFromFile(Menu("ekmfr.txt"))
         Assert.Equal("MFR/2 Main Board", again.BoardName)
 
-        ' Two submenus of one name under different parents, one of them visited again; "(", "[n]"
-        ' and "#" in a text value, and "#" as the mark.
+        ' Two submenus of one name under different parents, one of them visited again; "(", "[n]",
+        ' "#" and "$" in a text value, and "#" as the mark.
         Dim lines() As String = {"B", ">Video", ">>Settings", ">>>Rate=""5(RW)", ">Audio", ">>Settings", ">>>Rate=""6(RW)", _
-                                 ">Video", ">>Fps=""25(RW)", ">Label=""Cam (A) [2] #2(RW)", ">Loop=""x(RW)#", "end"}
+                                 ">Video", ">>Fps=""25(RW)", ">Label=""Cam (A) [2] #2 $3(RW)", ">Loop=""x(RW)#", "end"}
         Dim paths As New Mainframe.TextFile(lines)
         Assert.Equal(lines, paths.GetLines())
         Assert.Equal("Audio\Settings\Rate", paths.Variables(1).CompletePath)
-        Assert.Equal("Cam (A) [2] #2", paths.Variables("Label").CurrentValue)
+        Assert.Equal("Cam (A) [2] #2 $3", paths.Variables("Label").CurrentValue)
         Assert.Equal({False, True}, {paths.Variables("Label").IsForPowerLoop, paths.Variables("Loop").IsForPowerLoop})
     End Sub
 
