@@ -99,10 +99,7 @@ Partial Public Class Mainframe
                 ' are shared, not cloned.
                 Dim fields() As System.Reflection.FieldInfo = GetType(TextFile.TextFileVariable).GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
                 For Each fi As System.Reflection.FieldInfo In fields
-                    Dim l As System.Reflection.FieldInfo = GetType(TextFile.TextFileVariable).GetField(fi.Name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                    If Not l Is Nothing Then
-                        l.SetValue(Me, l.GetValue(var))
-                    End If
+                    fi.SetValue(Me, fi.GetValue(var))
                 Next
             End Sub
 

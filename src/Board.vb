@@ -143,9 +143,7 @@ Partial Public Class Mainframe
             Dim result As New TextFile
             result._BoardName = _BoardName
             For Each v As MenuVariable In _Variables
-                Dim tfv As New TextFile.TextFileVariable
-                tfv = v
-                result.Variables.Add(tfv)
+                result.Variables.Add(v)
             Next
             Return result
         End Function
@@ -212,8 +210,6 @@ Partial Public Class Mainframe
             Dim Lines() As String
             Do
                 tryCounter += 1
-
-                Dim tin As DateTime = Now
 
                 Try
                     stream = _ParentMainframe.DownloadFile(remotePath)

@@ -57,7 +57,7 @@ Partial Public Class Mainframe
                     Lines(a) = Me(a).ToString
                 Next
 
-                Dim FileStream() As Byte = CType(System.Array.CreateInstance(GetType(Byte), 0), Byte())
+                Dim FileStream() As Byte = New Byte() {}
                 For Each line As String In Lines
                     For Each c As Char In line
                         Array.Resize(FileStream, FileStream.Length + 1)

@@ -633,7 +633,7 @@ Partial Public Class Mainframe
         Dim VarPartOid As String = Oid.Substring(Oid.IndexOf("19222.1") + 8)
         ' The board node minus 2 is the board's location: node 1 is the main board (-1), node 2
         ' slot 0, and nodes 13 and 14 the PSUs (11 and 12).
-        Dim SlotNode As Integer = CType(VarPartOid.Split(".")(0), Double) - 2
+        Dim SlotNode As Integer = CType(VarPartOid.Split(".")(0), Integer) - 2
         Dim VarOidNode As Integer = VarPartOid.Split(".")(1)
 
         ' Returns Nothing when no variable on the board has that OID part.

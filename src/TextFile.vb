@@ -302,7 +302,7 @@ Partial Public Class Mainframe
                                 v._ContinuousProperties._StepValue = Convert.ToDecimal(strValue.Split(":")(2), New Globalization.CultureInfo("En-US"))
                                 v._ContinuousProperties.StringBottomValue = strValue.Split(":")(0)
                                 v._ContinuousProperties.StringUpperValue = strValue.Split(":")(1)
-                                Dim a() As String = strValue.Split(":")(2).Split(CType(".", Char))
+                                Dim a() As String = strValue.Split(":")(2).Split("."c)
                                 'If the step value is an integer a split tryies to divide it into two parts hence two items
                                 'in the array are generated: the integer (Item(0)) and an empty string (Item(1))
                                 'so to calculate if the step value is an integer it suffices to count the number of items 
