@@ -2,7 +2,8 @@ Imports System.Net
 Imports System.Net.Sockets
 
 ''' <summary>
-''' SNMP v1 without EMP against the stand-in: J16, J1, J4, J5 and the error paths they rest on.
+''' SNMP v1 without EMP against the stand-in: reads and writes, the liveness probe, live variables
+''' and the error paths they rest on.
 ''' The sample main board says Sw Rev 1.150, which is from 1.99 on.
 ''' </summary>
 Public Class SnmpTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Telnet sessions (J14) and system commands over Telnet (J11) against the stand-in.
+''' Telnet sessions and system commands over Telnet against the stand-in.
 ''' </summary>
 Public Class TelnetTests
     Implements IClassFixture(Of UnitFixture)
