@@ -191,7 +191,7 @@ Public Class EmpTests
         Using archive As ZipArchive = ZipFile.OpenRead(local)
             Dim entry As ZipArchiveEntry = archive.GetEntry("ekmfr.txt")
             Using reader As New StreamReader(entry.Open())
-                Assert.Equal(File.ReadAllText(Unit.UnitFile("/tmp/user_ram/menu/Current/ekmfr.txt")), reader.ReadToEnd())
+                Assert.Equal(File.ReadAllText(Unit.MenuFile("ekmfr.txt")), reader.ReadToEnd())
             End Using
             Assert.NotNull(archive.GetEntry("slot0.txt"))
         End Using

@@ -10,10 +10,6 @@ Public Class FrameTests
         Unit.Restore()
     End Sub
 
-    Private Function Menu(ByVal name As String) As String
-        Return Unit.UnitFile("tmp/user_ram/menu/Current/" & name)
-    End Function
-
     Private Shared Function Describe(ByVal tf As Mainframe.TextFile) As String
         Dim result As String = tf.BoardName
         For Each v As Mainframe.TextFile.TextFileVariable In tf.Variables
@@ -24,9 +20,9 @@ Public Class FrameTests
 
     <Fact>
     Public Sub TextFileReadsAndWritesMenus()
-        Dim fromPath As New Mainframe.TextFile(Menu("slot0.txt"))
-        Assert.Equal(Describe(fromPath), Describe(New Mainframe.TextFile(File.ReadAllLines(Menu("slot0.txt")))))
-        Assert.Equal(Describe(fromPath), Describe(New Mainframe.TextFile(File.ReadAllBytes(Menu("slot0.txt")))))
+        Dim fromPath As New Mainframe.TextFile(Unit.MenuFile("slot0.txt"))
+        Assert.Equal(Describe(fromPath), Describe(New Mainframe.TextFile(File.ReadAllLines(Unit.MenuFile("slot0.txt")))))
+        Assert.Equal(Describe(fromPath), Describe(New Mainframe.TextFile(File.ReadAllBytes(Unit.MenuFile("slot0.txt")))))
         Assert.Equal("Audio Board AB-1|Label,Text,Line In,,False,False,10|Output\Level,Continuous,12.50,dB,False,False,11|" & _
                      "Output\Mode,Discrete,On,,False,False,12|Output\Network\Gateway,NetAddress,10.0.0.1,,False,False,13|Input\Gain,Continuous,0,dB,False,True,14", _
                      Describe(fromPath))
@@ -39,7 +35,7 @@ Public Class FrameTests
         Assert.Equal("end", fromPath.GetLines().Last())
         Dim again As New Mainframe.TextFile(saved)
         Assert.Equal(Describe(fromPath), Describe(again))
-        again.LoadFromFile(Menu("ekmfr.txt"))
+        again.LoadFromFile(Unit.MenuFile("ekmfr.txt"))
         Assert.Equal("MFR/2 Main Board", again.BoardName)
 
         ' Two submenus of one name under different parents, one of them visited again; "(", "[n]",
@@ -68,14 +64,14 @@ Public Class FrameTests
     <Fact>
     Public Sub BoardLoadsAndSavesLocally()
         Dim mf As New Mainframe("127.0.0.1")
-        mf.Slots(0).SetFromFile(Menu("slot0.txt"))
+        mf.Slots(0).SetFromFile(Unit.MenuFile("slot0.txt"))
         Assert.Equal("Audio Board AB-1", mf.Slots(0).BoardName)
         Assert.True(mf.Slots(0).ContainsSubmenu("Network"))
         Assert.Equal("Gateway", mf.Slots(0).GetSubMenu("Network")(0).Name)
         Dim saved As String = Path.Combine(Unit.Root, "saved.txt")
         mf.Slots(0).SaveTextFile(saved)
         mf.Slots(1).SetFromStream(File.ReadAllText(saved))
-        Assert.Equal(Describe(New Mainframe.TextFile(Menu("slot0.txt"))), Describe(mf.Slots(1).GetTextFile()))
+        Assert.Equal(Describe(New Mainframe.TextFile(Unit.MenuFile("slot0.txt"))), Describe(mf.Slots(1).GetTextFile()))
     End Sub
 
     <Fact>
@@ -130,9 +126,9 @@ Public Class FrameTests
     <Fact>
     Public Sub VariablesByOidBeforeAndFrom199()
         Dim mf As New Mainframe("127.0.0.1")
-        mf.MainBoard.SetFromFile(Menu("ekmfr.txt"))
-        mf.Slots(0).SetFromFile(Menu("slot0.txt"))
-        mf.HpPSU.SetFromFile(Menu("hp_psu.txt"))
+        mf.MainBoard.SetFromFile(Unit.MenuFile("ekmfr.txt"))
+        mf.Slots(0).SetFromFile(Unit.MenuFile("slot0.txt"))
+        mf.HpPSU.SetFromFile(Unit.MenuFile("hp_psu.txt"))
         Dim level As Mainframe.Board.MenuVariable = mf.Slots(0).Variables("Output\Level")
         Dim swRev As Mainframe.Board.MenuVariable = mf.MainBoard.Variables("Sw Rev")
         Assert.Equal("1.3.6.1.4.1.19222.1.2.11", level.OID)

@@ -15,10 +15,6 @@ Public Class SnmpTests
         Unit.Restore()
     End Sub
 
-    Private Function MenuFile(ByVal name As String) As String
-        Return Unit.UnitFile("tmp/user_ram/menu/Current/" & name)
-    End Function
-
     ''' <summary>
     ''' A Mainframe without EMP, with its main board and slot 0 downloaded from the unit.
     ''' </summary>
@@ -36,7 +32,7 @@ Public Class SnmpTests
         Assert.Equal("Line Out", snmp.Get(2, 10).Value)
         snmp.Set(2, 11, 725)
         Assert.Equal(725, snmp.Get(2, 11).Value)
-        Assert.Contains("$  7.25&", File.ReadAllText(MenuFile("slot0.txt")))
+        Assert.Contains("$  7.25&", File.ReadAllText(Unit.MenuFile("slot0.txt")))
     End Sub
 
     <Fact>
@@ -52,7 +48,7 @@ Public Class SnmpTests
     <Fact>
     Public Sub MenuVariableGetReadsTextAndScaledIntegers()
         Dim mf As Mainframe = Loaded()
-        Dim slot0 As String = MenuFile("slot0.txt")
+        Dim slot0 As String = Unit.MenuFile("slot0.txt")
         File.WriteAllText(slot0, File.ReadAllText(slot0).Replace("Line In", "Line Out").Replace(" 12.50", "  7.25"))
         Assert.Equal("Line Out", mf.Slots(0).Variables("Label").Get())
         Assert.Equal("7.25", mf.Slots(0).Variables("Output\Level").Get())
@@ -60,7 +56,7 @@ Public Class SnmpTests
 
     <Fact>
     Public Sub MenuVariableSetBelow199SendsText()
-        Dim main As String = MenuFile("ekmfr.txt")
+        Dim main As String = Unit.MenuFile("ekmfr.txt")
         File.WriteAllText(main, File.ReadAllText(main).Replace("1.150", "1.98"))
         Dim mf As Mainframe = Loaded()
         mf.Slots(0).Variables("Label").Set("Line Out")
@@ -77,7 +73,7 @@ Public Class SnmpTests
         Dim mf As Mainframe = Loaded()
         Dim level As Mainframe.Board.MenuVariable = mf.Slots(0).Variables("Output\Level")
         level.Set(3.5)
-        Assert.Contains("$  3.50&", File.ReadAllText(MenuFile("slot0.txt")))
+        Assert.Contains("$  3.50&", File.ReadAllText(Unit.MenuFile("slot0.txt")))
         level.Set("1000")
         mf.Slots(0).DownloadTextFile()
         Assert.Equal(" 10.00", level.CurrentValue)
@@ -90,7 +86,7 @@ Public Class SnmpTests
         Dim snmp As Mainframe.Compatibility.SnmpInterface = Unit.Connect(False).Mfr2Compatibility.SNMP
         Assert.Contains("noSuchName", Assert.Throws(Of Exception)(Function() snmp.Get(2, 99)).Message)
         Assert.Contains("readOnly", Assert.Throws(Of Exception)(Sub() snmp.Set(1, 3, "9.99", False)).Message)
-        Assert.Contains("Sw Rev=""1.150(R)", File.ReadAllText(MenuFile("ekmfr.txt")))
+        Assert.Contains("Sw Rev=""1.150(R)", File.ReadAllText(Unit.MenuFile("ekmfr.txt")))
     End Sub
 
     ''' <summary>

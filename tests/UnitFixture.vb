@@ -76,6 +76,13 @@ Public Class UnitFixture
     End Function
 
     ''' <summary>
+    ''' A board's menu file in the unit's RAM folder, by its name.
+    ''' </summary>
+    Public Function MenuFile(ByVal name As String) As String
+        Return UnitFile("tmp/user_ram/menu/Current/" & name)
+    End Function
+
+    ''' <summary>
     ''' A Mainframe pointed at the stand-in; without EMP its EMP port has nothing behind it, so
     ''' IsAlive(True) falls back to SNMP.
     ''' </summary>
